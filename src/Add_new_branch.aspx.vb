@@ -8,7 +8,7 @@ Imports System.Web
 ''' </summary>
 Public Class Add_new_branch
     Inherits System.Web.UI.Page
-    Dim con As New SqlConnection("data source =dbserver.example; initial catalog=project;integrated security=true")
+    Dim con As New SqlConnection(ConfigurationManager.ConnectionStrings("project").ConnectionString)
     Dim com As New SqlCommand
     ''' <summary>
     ''' Fields live for one request only, because the page object is rebuilt on each postback. This

@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Public Class X
-    Dim CON As New SqlConnection(" data source =dbserver.example; initial catalog=project;integrated security=true")
+    Dim CON As New SqlConnection(ConfigurationManager.ConnectionStrings("project").ConnectionString)
     Dim Da As New SqlDataAdapter
     Dim ds As New DataSet
 

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Web
 Public Class addtoinvoice
     Inherits System.Web.UI.Page
-    Dim con As New SqlClient.SqlConnection("data source =dbserver.example; initial catalog=project;integrated security=true")
+    Dim con As New SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("project").ConnectionString)
 #Region " Web Form Designer Generated Code "
 
     'This call is required by the Web Form Designer.

@@ -3,7 +3,7 @@ Imports System.Web
 Partial Public Class select_products
     Inherits System.Web.UI.Page
 
-    Dim con As New SqlConnection("data source =dbserver.example; initial catalog=project;integrated security=true")
+    Dim con As New SqlConnection(ConfigurationManager.ConnectionStrings("project").ConnectionString)
     Dim ds As New DataSet
     Dim b_id As Integer
     Dim variable As Integer

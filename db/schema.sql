@@ -1,0 +1,12 @@
+create table users (user_id int, user_name nvarchar(50), password nvarchar(50), user_key int, c_id int, b_id int);
+create table cridet (user_id int, balance int);
+create table product (p_id int, product_name nvarchar(50), price int, quantity int, pictures nvarchar(200));
+create table branch (branch_id int, branch_name nvarchar(50), country_id int);
+create table country (country_id int, coun_name nvarchar(50));
+create table cun_to_branch (branch_id int, country_id int);
+create table distance (b_no int, b_b_no int, distance int);
+create table branch_pro (b_id int, p_id int, quan int);
+create table orders (order_id int, p_id int, user_id int, total int, b_id int, var_p_id int, invoice int, today nvarchar(3));
+create table track (order_id int, from_b_id int, to_b_id int, user_id int, total int, quan int, var_p_id int, invoice int);
+create table path (var_p_id int, b_id int, order_id int, p_id int, user_id int, path nvarchar(200));
+create table invoice (p_id int, total int, user_id int, b_id int, invoice int, i_date nvarchar(10), order_id int, var_p_id int, paid nvarchar(3));
