@@ -206,7 +206,7 @@ Partial Public Class select_products
                     dp1.DataBind()
 
 
-                    ReDim Dist(dp1.Items.Count, dp1.Items.Count)
+                    ReDim a(dp1.Items.Count, dp1.Items.Count)
 
                     For i = 0 To dp1.Items.Count - 1
                         For j = 0 To dp1.Items.Count - 1
@@ -214,7 +214,7 @@ Partial Public Class select_products
                             Dim cmd3 As SqlCommand = New SqlCommand("select distance from distance where b_no=" & Val(dp1.Items(i).Text) & "and b_b_no=" & dp1.Items(j).Text)
                             cmd3.Connection = con
                             con.Open()
-                            Dist(i, j) = cmd3.ExecuteScalar
+                            a(i, j) = cmd3.ExecuteScalar
                             con.Close()
                         Next
                     Next
@@ -424,7 +424,7 @@ Partial Public Class select_products
                     dp1.DataBind()
 
 
-                    ReDim Dist(dp1.Items.Count, dp1.Items.Count)
+                    ReDim a(dp1.Items.Count, dp1.Items.Count)
 
                     For i = 0 To dp1.Items.Count - 1
                         For j = 0 To dp1.Items.Count - 1
@@ -432,7 +432,7 @@ Partial Public Class select_products
                             Dim cmd3 As SqlCommand = New SqlCommand("select distance from distance where b_no=" & Val(dp1.Items(i).Text) & "and b_b_no=" & dp1.Items(j).Text)
                             cmd3.Connection = con
                             con.Open()
-                            Dist(i, j) = cmd3.ExecuteScalar
+                            a(i, j) = cmd3.ExecuteScalar
                             con.Close()
                         Next
                     Next
@@ -735,7 +735,7 @@ Partial Public Class select_products
                         dp1.DataBind()
 
 
-                        ReDim Dist(dp1.Items.Count, dp1.Items.Count)
+                        ReDim a(dp1.Items.Count, dp1.Items.Count)
 
                         For i = 0 To dp1.Items.Count - 1
                             For j = 0 To dp1.Items.Count - 1
@@ -743,7 +743,7 @@ Partial Public Class select_products
                                 Dim cmd3 As SqlCommand = New SqlCommand("select distance from distance where b_no=" & Val(dp1.Items(i).Text) & "and b_b_no=" & dp1.Items(j).Text)
                                 cmd3.Connection = con
                                 con.Open()
-                                Dist(i, j) = cmd3.ExecuteScalar
+                                a(i, j) = cmd3.ExecuteScalar
                                 con.Close()
                             Next
                         Next
@@ -948,7 +948,7 @@ Partial Public Class select_products
                         dp1.DataBind()
 
 
-                        ReDim Dist(dp1.Items.Count, dp1.Items.Count)
+                        ReDim a(dp1.Items.Count, dp1.Items.Count)
 
                         For i = 0 To dp1.Items.Count - 1
                             For j = 0 To dp1.Items.Count - 1
@@ -956,7 +956,7 @@ Partial Public Class select_products
                                 Dim cmd3 As SqlCommand = New SqlCommand("select distance from distance where b_no=" & Val(dp1.Items(i).Text) & "and b_b_no=" & dp1.Items(j).Text)
                                 cmd3.Connection = con
                                 con.Open()
-                                Dist(i, j) = cmd3.ExecuteScalar
+                                a(i, j) = cmd3.ExecuteScalar
                                 con.Close()
                             Next
                         Next
@@ -1248,7 +1248,7 @@ Partial Public Class select_products
                             dp1.DataBind()
 
 
-                            ReDim Dist(dp1.Items.Count, dp1.Items.Count)
+                            ReDim a(dp1.Items.Count, dp1.Items.Count)
 
                             For i = 0 To dp1.Items.Count - 1
                                 For j = 0 To dp1.Items.Count - 1
@@ -1256,7 +1256,7 @@ Partial Public Class select_products
                                     Dim cmd3 As SqlCommand = New SqlCommand("select distance from distance where b_no=" & Val(dp1.Items(i).Text) & "and b_b_no=" & dp1.Items(j).Text)
                                     cmd3.Connection = con
                                     con.Open()
-                                    Dist(i, j) = cmd3.ExecuteScalar
+                                    a(i, j) = cmd3.ExecuteScalar
                                     con.Close()
                                 Next
                             Next
@@ -1460,7 +1460,7 @@ Partial Public Class select_products
                             dp1.DataBind()
 
 
-                            ReDim Dist(dp1.Items.Count, dp1.Items.Count)
+                            ReDim a(dp1.Items.Count, dp1.Items.Count)
 
                             For i = 0 To dp1.Items.Count - 1
                                 For j = 0 To dp1.Items.Count - 1
@@ -1468,7 +1468,7 @@ Partial Public Class select_products
                                     Dim cmd3 As SqlCommand = New SqlCommand("select distance from distance where b_no=" & Val(dp1.Items(i).Text) & "and b_b_no=" & dp1.Items(j).Text)
                                     cmd3.Connection = con
                                     con.Open()
-                                    Dist(i, j) = cmd3.ExecuteScalar
+                                    a(i, j) = cmd3.ExecuteScalar
                                     con.Close()
                                 Next
                             Next

@@ -4,6 +4,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
+Imports Microsoft.Data.Sqlite
 Imports Xunit
 
 Public Class Site
@@ -31,6 +32,21 @@ Public Class Site
             Loop
         End Using
     End Sub
+
+    ''' <summary>The rows of a query on the program's database, values joined by |, rows by ;.</summary>
+    Public Function Rows(ByVal sql As String) As String
+        Using db As New SqliteConnection("Data Source=" & database), cmd As SqliteCommand = db.CreateCommand()
+            db.Open()
+            cmd.CommandText = sql
+            Dim found As New List(Of String)
+            Using reader As SqliteDataReader = cmd.ExecuteReader()
+                While reader.Read()
+                    found.Add(String.Join("|", Enumerable.Range(0, reader.FieldCount).Select(Function(i) reader.GetValue(i))))
+                End While
+            End Using
+            Return String.Join(";", found)
+        End Using
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         program.Kill(True)
@@ -80,7 +96,7 @@ Public Class Browser
     End Function
 
     Public Function Text(ByVal id As String) As String
-        Return WebUtility.HtmlDecode(Regex.Match(Html, "id=""" & id & """[^>]*>([^<]*)<").Groups(1).Value)
+        Return WebUtility.HtmlDecode(Regex.Match(Html, "id=""" & id & """[^>]*>(.*?)</").Groups(1).Value)
     End Function
 
     Public Function LogIn(ByVal user As String, ByVal password As String, ByVal key As String) As Browser

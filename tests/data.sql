@@ -32,3 +32,5 @@ insert into branch_pro values(0,3,3);
 insert into branch_pro values(0,4,3);
 insert into branch_pro values(0,5,3);
 insert into branch_pro values(0,6,3);
+insert into users values(5,'Erin','erin',1,1,0);
+insert into cridet values(5,500);
