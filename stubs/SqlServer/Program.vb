@@ -51,7 +51,6 @@ Module Program
                         Case &H10 : Send(s, Login())
                         Case &H1 : Send(s, Batch(msg))
                         Case &H3 : Send(s, Rpc(msg))
-                        Case &H6 : Send(s, Tokens(Sub(w) Done(w, &HFD, &H20, 0)))
                     End Select
                 Loop
             Catch ex As IOException
@@ -185,7 +184,8 @@ Module Program
         Return Execute(CStr(values(0).Value), parameters, &HFE)
     End Function
 
-    ' TYPE_INFO and the value of one RPC parameter, for the types SqlClient sends.
+    ' TYPE_INFO and the value of one RPC parameter, for the types the site sends: int, bigint,
+    ' float, bit, decimal or numeric, nvarchar.
     Function ReadValue(ByVal r As BinaryReader) As Object
         Dim type As Byte = r.ReadByte()
         Select Case type
@@ -194,13 +194,8 @@ Module Program
                 Dim length As Integer = r.ReadByte()
                 If length = 0 Then Return DBNull.Value
                 If type = &H68 Then Return CLng(r.ReadByte())
-                If type = &H6D Then Return If(length = 4, CDbl(r.ReadSingle()), r.ReadDouble())
-                Select Case length
-                    Case 1 : Return CLng(r.ReadByte())
-                    Case 2 : Return CLng(r.ReadInt16())
-                    Case 4 : Return CLng(r.ReadInt32())
-                    Case Else : Return r.ReadInt64()
-                End Select
+                If type = &H6D Then Return r.ReadDouble()
+                Return If(length = 4, r.ReadInt32(), r.ReadInt64())
             Case &H6A, &H6C ' DECIMALN, NUMERICN
                 r.ReadByte()
                 r.ReadByte()
@@ -212,7 +207,7 @@ Module Program
                 If Not positive Then magnitude = -magnitude
                 If scale = 0 Then Return CLng(magnitude)
                 Return CDbl(magnitude) / Math.Pow(10, scale)
-            Case &HE7, &HEF, &HA7, &HAF ' NVARCHAR, NCHAR, VARCHAR, CHAR
+            Case &HE7 ' NVARCHAR
                 Dim maxLength As Integer = r.ReadUInt16()
                 r.ReadBytes(5)
                 Dim data As Byte()
@@ -230,7 +225,7 @@ Module Program
                     If length = &HFFFF Then Return DBNull.Value
                     data = r.ReadBytes(length)
                 End If
-                Return If(type = &HE7 OrElse type = &HEF, Encoding.Unicode.GetString(data), Encoding.Latin1.GetString(data))
+                Return Encoding.Unicode.GetString(data)
             Case Else
                 Throw New NotSupportedException("TDS type " & type)
         End Select
@@ -303,7 +298,7 @@ Module Program
     End Sub
 
     ' Column types come from the values SQLite returns: integers as int (bigint when one is too
-    ' large), reals as float, text as nvarchar, blobs as varbinary; a column of NULLs is an int.
+    ' large), reals as float, text as nvarchar; a column of NULLs is an int.
     Function WriteResult(ByVal w As BinaryWriter, ByVal reader As SqliteDataReader) As Integer
         Dim rows As New List(Of Object())
         While reader.Read()
@@ -318,8 +313,6 @@ Module Program
             Dim values As IEnumerable(Of Object) = rows.Select(Function(row) row(c)).Where(Function(v) v IsNot DBNull.Value)
             If values.Any(Function(v) TypeOf v Is String) Then
                 types(c) = &HE7
-            ElseIf values.Any(Function(v) TypeOf v Is Byte()) Then
-                types(c) = &HA5
             ElseIf values.Any(Function(v) TypeOf v Is Double) Then
                 types(c) = &H6D
             ElseIf values.Any(Function(v) CLng(v) > Integer.MaxValue OrElse CLng(v) < Integer.MinValue) Then
@@ -330,10 +323,10 @@ Module Program
             w.Write(0)
             w.Write(CUShort(1))
             Select Case types(c)
-                Case &HE7, &HA5
+                Case &HE7
                     w.Write(types(c))
                     w.Write(CUShort(8000))
-                    If types(c) = &HE7 Then w.Write(Collation)
+                    w.Write(Collation)
                 Case &H6D
                     w.Write(types(c))
                     w.Write(CByte(8))
@@ -348,11 +341,11 @@ Module Program
             For c As Integer = 0 To row.Length - 1
                 Dim v As Object = row(c)
                 Select Case types(c)
-                    Case &HE7, &HA5
+                    Case &HE7
                         If v Is DBNull.Value Then
                             w.Write(CUShort(&HFFFF))
                         Else
-                            Dim data As Byte() = If(types(c) = &HA5, CType(v, Byte()), Encoding.Unicode.GetBytes(Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))
+                            Dim data As Byte() = Encoding.Unicode.GetBytes(Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
                             w.Write(CUShort(data.Length))
                             w.Write(data)
                         End If
