@@ -1608,6 +1608,7 @@ Partial Public Class select_products
                                     con.Open()
                                     cmd.ExecuteNonQuery()
                                     con.Close()
+                                    flag = False
 
                                 End If
 

@@ -61,6 +61,15 @@ Public Class CustomerTests
     End Sub
 
     <Fact>
+    Public Sub EachOrderFromOtherBranchesGetsItsOwnOrderIdAndIsCancelled()
+        ' Vase: none in branch 2, three in branch 1 (5 away), two in branch 0 (7 away).
+        Dim browser As Browser = New Browser().LogIn("6", "fay", "1").Follow("&gt;").Follow("Select", 1).Submit("TextBox1", "4", "Button1", "Order")
+        Assert.Equal("1|1;2|0", site.Rows("select var_p_id, b_id from orders where user_id=6"))
+        browser.Follow("Cancel today's orders")
+        Assert.Equal("2|3|0", site.Rows("select group_concat(quan, '|') from branch_pro where p_id=7"))
+    End Sub
+
+    <Fact>
     Public Sub CancellingTodaysOrdersRestoresTheStockAndCreditsTheBalance()
         Order("5", "erin", 2, "2").Follow("Cancel today's orders")
         Assert.Equal("", site.Rows("select * from orders where user_id=5"))
