@@ -51,6 +51,10 @@ Public Class Add_new_branch
 
 #End Region
 
+    Private Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Unload
+        con.Close()
+    End Sub
+
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
         If Session("user_key") Is Nothing OrElse (Session("user_key")) <> 0 Then
@@ -60,8 +64,9 @@ Public Class Add_new_branch
             Response.CacheControl = "no-cache"
             Response.Redirect("mian.aspx")
         Else
-            ' The distance form stays hidden until a branch has been added.
-            Table2.Visible = False
+            ' The distance form stays hidden until a branch has been added, then stays for the
+            ' distances to the other branches.
+            If Me.IsPostBack = False Then Table2.Visible = False
             Session("back") = "admin.aspx"
         End If
     End Sub
@@ -104,11 +109,11 @@ Public Class Add_new_branch
             con.Close()
 
             ' From here on, c holds a country id, not a count. An unknown country is inserted with
-            ' max(country_id)+1.
+            ' max(country_id)+1, or 0 when it is the first country.
             If c = 0 Then
-                com.CommandText = "select max(country_id) from country"
+                com.CommandText = "select coalesce(max(country_id)+1,0) from country"
                 con.Open()
-                c = com.ExecuteScalar + 1
+                c = com.ExecuteScalar
                 con.Close()
                 com.CommandText = "insert into country values(" + CStr(c) + ",@coun_name)"
                 con.Open()
@@ -155,9 +160,9 @@ Public Class Add_new_branch
 
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        ' This takes the newest branch to be the one with the highest id, which matches how ids
-        ' are assigned when a branch is added.
-        com.CommandText = "select max(branch_id) from branch"
+        ' The new branch is the one whose name TextBox3 shows; branch names are unique.
+        com.CommandText = "select branch_id from branch where branch_name=@branch_name"
+        com.Parameters.Add(New SqlParameter("@branch_name", TextBox3.Text))
         com.Connection = con
         con.Open()
         b_id = com.ExecuteScalar

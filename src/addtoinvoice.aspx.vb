@@ -29,6 +29,10 @@ Public Class addtoinvoice
 
 #End Region
 
+    Private Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Unload
+        con.Close()
+    End Sub
+
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Session("a") <> 0 Then
             Dim dap As New SqlDataAdapter("select p_id [product Id],user_id,total [cost],b_id [From branch],order_id [order no],var_p_id [order Id],invoice [invoice id] from orders where   user_id=@user_id and today='yes'", con)
@@ -73,7 +77,7 @@ Public Class addtoinvoice
             cmo.ExecuteNonQuery()
             con.Close()
         Next
-        cmd = New SqlCommand("select sum(total) from orders where user_id=@user_id and today='yes'")
+        cmd = New SqlCommand("select coalesce(sum(total),0) from orders where user_id=@user_id and today='yes'")
         cmd.Parameters.Add(New SqlParameter("@user_id", Session("a")))
         cmd.Connection = con
         con.Open()

@@ -18,6 +18,9 @@ Partial Public Class select_products
         'Do not modify it using the code editor.
         InitializeComponent()
     End Sub
+    Private Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Unload
+        con.Close()
+    End Sub
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
         If Me.Page.IsPostBack = False Then

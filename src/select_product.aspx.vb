@@ -30,7 +30,6 @@ Partial Public Class select_products
     'transfer to pay 
     Private Sub LinkButton3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LinkButton3.Click
         'sub comand for doing more than query
-        Dim quantity As Integer
         Dim i As Integer
         ' The one command object is reused for every query below, and both parameters are added
         ' once here so that any later CommandText can refer to @user_id or @b_id. A missing
@@ -47,15 +46,15 @@ Partial Public Class select_products
         Dim first_ord As Integer
         Dim total As Integer
         Dim credit As Integer
-        subcmd.CommandText = "select max(var_p_id) from orders where today='yes' and user_id=@user_id" 'for varible order id
+        subcmd.CommandText = "select coalesce(max(var_p_id),0) from orders where today='yes' and user_id=@user_id" 'for varible order id
         con.Open()
         end_order = subcmd.ExecuteScalar()
         con.Close()
-        subcmd.CommandText = "select min(var_p_id) from orders where today='yes' and user_id=@user_id" 'min order
+        subcmd.CommandText = "select coalesce(min(var_p_id),0) from orders where today='yes' and user_id=@user_id" 'min order
         con.Open()
         first_ord = subcmd.ExecuteScalar()
         con.Close()
-        subcmd.CommandText = "select sum(total) from orders where today='yes' and user_id=@user_id"
+        subcmd.CommandText = "select coalesce(sum(total),0) from orders where today='yes' and user_id=@user_id"
         con.Open()
         total = subcmd.ExecuteScalar()
         con.Close()
@@ -70,13 +69,14 @@ Partial Public Class select_products
         subcmd.ExecuteNonQuery()
         con.Close()
         ' This visits every var_p_id from the lowest to the highest of today's orders for this
-        ' user.
+        ' user, and passes over one that has no order of today's, such as one of an earlier invoice.
         For i = first_ord To end_order
             Dim ord_id As Integer
             subcmd.CommandText = "select p_id from orders where var_p_id=" & i & "and today='yes' and user_id=@user_id"
             con.Open()
             ord_id = subcmd.ExecuteScalar()
             con.Close()
+            If ord_id = 0 Then Continue For
             Dim price As Integer
             subcmd.CommandText = "select price from product where p_id=" & ord_id
             con.Open()
@@ -96,14 +96,9 @@ Partial Public Class select_products
             ' When the order's branch is the session branch, the whole order total is converted to
             ' quantity with no distance deduction.
             If min_dis_id = Session("b_id") Then
-                Dim prro As Integer
-                subcmd.CommandText = "select quan from branch_pro where b_id=@b_id and p_id=" & ord_id
-                con.Open()
-                prro = subcmd.ExecuteScalar()
-                con.Close()
                 ' The quantity added is the order total divided by the unit price. For example, a
                 ' total of 50 at a price of 10 adds 5.
-                subcmd.CommandText = "update branch_pro set quan=" & prro + (total / price) & "where b_id=@b_id and p_id=" & ord_id
+                subcmd.CommandText = "update branch_pro set quan=quan+" & (total \ price) & "where b_id=@b_id and p_id=" & ord_id
                 con.Open()
                 subcmd.ExecuteNonQuery()
                 con.Close()
@@ -115,16 +110,17 @@ Partial Public Class select_products
                 con.Open()
                 total -= subcmd.ExecuteScalar()
                 con.Close()
-                '======to cacul quantity by the div of total on price there is problem
-                subcmd.CommandText = "select quan from branch_pro where b_id=" & min_dis_id & "and p_id=" & ord_id
-                con.Open()
-                quantity = subcmd.ExecuteScalar()
-                con.Close()
-                subcmd.CommandText = "update branch_pro set quan=" & quantity + (total / price) & "where b_id=" & min_dis_id & " and p_id=" & ord_id
+                ' Whole units only: a remainder of the division is dropped.
+                subcmd.CommandText = "update branch_pro set quan=quan+" & (total \ price) & "where b_id=" & min_dis_id & " and p_id=" & ord_id
                 con.Open()
                 subcmd.ExecuteNonQuery()
                 con.Close()
             End If
+            ' The product's available quantity gets back what its branch got back.
+            subcmd.CommandText = "update product set quantity=quantity+" & (total \ price) & " where p_id=" & ord_id
+            con.Open()
+            subcmd.ExecuteNonQuery()
+            con.Close()
             ' Each order is deleted only after its stock row has been updated.
             subcmd.CommandText = "delete from orders where var_p_id=" & i & " and today='yes' and user_id=@user_id"
             con.Open()

@@ -12,7 +12,8 @@ Partial Public Class select_products
             Label4.Text = "The quantity not enaugh"
             Label4.Visible = True
         Else
-            Dim cmd As SqlCommand = New SqlCommand("select count(*) from orders where var_p_id>0 and today ='yes'")
+            Dim cmd As SqlCommand = New SqlCommand("select count(*) from orders where var_p_id>0 and today ='yes' and user_id=@user_id")
+            cmd.Parameters.Add(New SqlParameter("@user_id", Session("a")))
             cmd.Connection = con
             Dim today_var_p_id As Integer
             Dim count_pro As Integer
@@ -61,7 +62,7 @@ Partial Public Class select_products
             If today_var_p_id <> 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) >= Val(TextBox1.Text) And quan1 >= Val(TextBox1.Text) Then
 
 
-                cmd.CommandText = "select max(order_id) from orders where invoice=" & invoice
+                cmd.CommandText = "select max(order_id) from orders where invoice=" & invoice & " and user_id=@user_id"
                 con.Open()
                 order = CType(cmd.ExecuteScalar + 1, Integer)
                 con.Close()
@@ -112,7 +113,7 @@ Partial Public Class select_products
                     quan1 = CType(cmd.ExecuteScalar, Integer)
                     con.Close()
 
-                    cmd.CommandText = "select max(order_id) from orders where var_p_id=" & var_p_id
+                    cmd.CommandText = "select max(order_id) from orders where var_p_id=" & var_p_id & " and user_id=@user_id"
                     con.Open()
                     order = CType(cmd.ExecuteScalar + 1, Integer)
                     con.Close()
@@ -256,7 +257,7 @@ Partial Public Class select_products
                             cont_cridet = CType(cmd.ExecuteScalar, Integer)
                             con.Close()
 
-                            If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
+                            If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
                                 Label4.Visible = True
                                 Exit Sub
                             End If
@@ -354,7 +355,7 @@ Partial Public Class select_products
                         End If
 
                         For i = 0 To quan.Items.Count - 1
-                            If B(1, i) = min Then
+                            If B(0, i) = b_id Then
                                 B(1, i) = inf
                             End If
                         Next
@@ -364,7 +365,7 @@ Partial Public Class select_products
 
                 If count_pro <> 0 And today_var_p_id <> 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 = 0 Then
 
-                    cmd.CommandText = "select max(order_id) from orders where var_p_id=" & var_p_id
+                    cmd.CommandText = "select max(order_id) from orders where var_p_id=" & var_p_id & " and user_id=@user_id"
                     con.Open()
                     order = CType(cmd.ExecuteScalar + 1, Integer)
                     con.Close()
@@ -482,7 +483,7 @@ Partial Public Class select_products
                             con.Close()
 
 
-                            If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
+                            If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
                                 Label4.Visible = True
                                 Exit Sub
                             End If
@@ -581,7 +582,7 @@ Partial Public Class select_products
                         End If
 
                         For i = 0 To quan.Items.Count - 1
-                            If B(1, i) = min Then
+                            If B(0, i) = b_id Then
                                 B(1, i) = inf
                             End If
                         Next
@@ -786,7 +787,7 @@ Partial Public Class select_products
                                 cont_cridet = CType(cmd.ExecuteScalar, Integer)
                                 con.Close()
 
-                                If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
+                                If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
                                     Label4.Visible = True
                                     Exit Sub
                                 End If
@@ -882,7 +883,7 @@ Partial Public Class select_products
                             End If
 
                             For i = 0 To quan.Items.Count - 1
-                                If B(1, i) = min Then
+                                If B(0, i) = minb_id Then
                                     B(1, i) = inf
                                 End If
                             Next
@@ -1007,7 +1008,7 @@ Partial Public Class select_products
                                 cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
                                 cont_cridet = CType(cmd.ExecuteScalar, Integer)
                                 con.Close()
-                                If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
+                                If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
                                     Label4.Visible = True
                                     Exit Sub
                                 Else
@@ -1100,7 +1101,7 @@ Partial Public Class select_products
                             End If
 
                             For i = 0 To quan.Items.Count - 1
-                                If B(1, i) = min Then
+                                If B(0, i) = minb_id Then
                                     B(1, i) = inf
                                 End If
                             Next
@@ -1303,7 +1304,7 @@ Partial Public Class select_products
                                     cont_cridet = CType(cmd.ExecuteScalar, Integer)
                                     con.Close()
 
-                                    If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
+                                    If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
                                         Label4.Visible = True
                                         Exit Sub
                                     End If
@@ -1399,7 +1400,7 @@ Partial Public Class select_products
                                 End If
 
                                 For i = 0 To quan.Items.Count - 1
-                                    If B(1, i) = min Then
+                                    If B(0, i) = minb_id Then
                                         B(1, i) = inf
                                     End If
                                 Next
@@ -1516,7 +1517,7 @@ Partial Public Class select_products
                                     cont_cridet = CType(cmd.ExecuteScalar, Integer)
                                     con.Close()
 
-                                    If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
+                                    If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
                                         Label4.Visible = True
                                         Exit Sub
                                     End If
@@ -1613,7 +1614,7 @@ Partial Public Class select_products
                                 End If
 
                                 For i = 0 To quan.Items.Count - 1
-                                    If B(1, i) = min Then
+                                    If B(0, i) = b_id11 Then
                                         B(1, i) = inf
                                     End If
                                 Next

@@ -37,6 +37,16 @@ Public Class AdminTests
 
         Assert.Contains("alert(""This Branch availabe"")", AddBranch(browser, "Cairo", "Egypt").Html)
         Assert.Equal("1", site.Rows("select count(*) from branch where branch_name='Cairo'"))
+
+        ' The first country of an empty country table gets Id 0.
+        site.Rows("create table country_kept as select * from country where country_id<>0; delete from country")
+        Try
+            AddBranch(browser, "Siwa", "Egypt")
+            Assert.Equal("0|Egypt", site.Rows("select * from country"))
+            Assert.Equal("Siwa|0", site.Rows("select branch_name, country_id from branch where branch_name='Siwa'"))
+        Finally
+            site.Rows("delete from country where country_id<>0; insert into country select * from country_kept; drop table country_kept")
+        End Try
     End Sub
 
     <Fact>
@@ -46,6 +56,11 @@ Public Class AdminTests
         browser.Submit("DropDownList1", "2", "TextBox4", "7", "Button1", "Save distance")
         Assert.Contains("alert(""The Oparation Done Succesfully"")", browser.Html)
         Assert.Equal(site.Rows("select branch_id from branch where branch_name='Qena'") & "|2|7", site.Rows("select * from distance where b_b_no=2 and distance=7"))
+
+        ' The form stays for the distances to the other branches.
+        Assert.Contains("value=""Qena"" name=""TextBox3"" disabled=""disabled""", browser.Html)
+        browser.Submit("DropDownList1", "0", "TextBox4", "9", "Button1", "Save distance")
+        Assert.Equal(site.Rows("select branch_id from branch where branch_name='Qena'") & "|0|9", site.Rows("select * from distance where b_b_no=0 and distance=9"))
     End Sub
 
     <Fact>

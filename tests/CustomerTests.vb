@@ -1,3 +1,4 @@
+Imports System.Net
 Imports Xunit
 
 <Collection("site")>
@@ -46,6 +47,20 @@ Public Class CustomerTests
         Assert.Equal("1|20|1|0|1|1|1|no", site.Rows("select p_id,total,user_id,b_id,invoice,order_id,var_p_id,paid from invoice where user_id=1"))
         Assert.Equal("480", site.Rows("select balance from cridet where user_id=1"))
         Assert.Equal("no", site.Rows("select today from orders where user_id=1"))
+
+        ' With none of today's orders left, confirming again changes nothing.
+        Assert.Equal(HttpStatusCode.OK, browser.Submit("Button1", "Confirm the invoice").Status)
+        Assert.Equal("480", site.Rows("select balance from cridet where user_id=1"))
+    End Sub
+
+    <Fact>
+    Public Sub TodaysOrdersOfOtherCustomersLeaveACustomersNumbersAlone()
+        Order("8", "hana", 3, "1")
+        Dim browser As Browser = Order("10", "ivan", 3, "1")
+        Assert.Equal("1|4|10|30|0|1|1|yes", site.Rows("select * from orders where user_id=10"))
+        browser.Follow("Finish ordering").Follow("Go to the invoice").Submit("Button1", "Confirm the invoice")
+        Order("10", "ivan", 3, "1")
+        Assert.Equal("1|4|10|30|0|1|2|yes", site.Rows("select * from orders where user_id=10 and today='yes'"))
     End Sub
 
     <Fact>
@@ -58,6 +73,16 @@ Public Class CustomerTests
         Assert.Equal("2|2|1|2|4|The path is: 2 <- 0;3|1|1|2|4|The path is: 1 <- 2 <- 0", site.Rows("select * from path where user_id=4"))
         Assert.Equal("0|4|0", site.Rows("select group_concat(quan, '|') from branch_pro where p_id=2"))
         browser.Follow("Cancel today's orders")
+        Assert.Equal("integer|integer|integer", site.Rows("select group_concat(typeof(quan), '|') from branch_pro where p_id=2"))
+    End Sub
+
+    <Fact>
+    Public Sub BranchesAtTheSameDistanceAreBothUsedAndEachIsChargedForWhatItGives()
+        ' Lamp at 5: one in branch 0, one in branch 2 and twenty in branch 3, both 10 away; Gus has 100.
+        Dim browser As Browser = New Browser().LogIn("7", "gus", "1").Follow("&gt;").Follow("Select", 2).Submit("TextBox1", "3", "Button1", "Order")
+        Assert.Equal("The path is: 3 <- 0", browser.Text("Label3"))
+        Assert.Equal("0|5;2|15;3|15", site.Rows("select b_id, total from orders where user_id=7"))
+        Assert.Equal("0|0|19", site.Rows("select group_concat(quan, '|') from branch_pro where p_id=8"))
     End Sub
 
     <Fact>
@@ -70,18 +95,34 @@ Public Class CustomerTests
     End Sub
 
     <Fact>
+    Public Sub CancellingPassesOverOrderIdsOfAnEarlierInvoice()
+        ' Two Caps make invoice 1; on invoice 2 one Rug comes from branch 0 (Id 1) and one from branch 2 (Id 3).
+        Dim browser As Browser = New Browser().LogIn("11", "jill", "1").Follow("&gt;").Follow("Select", 0)
+        browser.Submit("TextBox1", "1", "Button1", "Order").Submit("TextBox1", "1", "Button1", "Order")
+        browser.Follow("Finish ordering").Follow("Go to the invoice").Submit("Button1", "Confirm the invoice")
+        browser.Open("select_products.aspx").Follow("&gt;").Follow("Select", 3).Submit("TextBox1", "2", "Button1", "Order")
+        Assert.Equal("1|0;3|2", site.Rows("select var_p_id, b_id from orders where user_id=11 and today='yes'"))
+        Assert.Equal(HttpStatusCode.OK, browser.Follow("Cancel today's orders").Status)
+        Assert.Equal("1|5", site.Rows("select group_concat(quan, '|') from branch_pro where p_id=9"))
+    End Sub
+
+    <Fact>
     Public Sub CancellingTodaysOrdersRestoresTheStockAndCreditsTheBalance()
         Order("5", "erin", 2, "2").Follow("Cancel today's orders")
         Assert.Equal("", site.Rows("select * from orders where user_id=5"))
         Assert.Equal("3", site.Rows("select quan from branch_pro where b_id=0 and p_id=3"))
+        Assert.Equal("3", site.Rows("select quantity from product where p_id=3"))
         Assert.Equal("540", site.Rows("select balance from cridet where user_id=5"))
     End Sub
 
     <Fact>
     Public Sub TooLargeAQuantityOrTooSmallABalanceIsRefused()
         Assert.Equal("The quantity not enaugh", Order("1", "alice", 4, "4").Text("Label4"))
-        Assert.Equal("Your balance is not enough for this order", Order("3", "carol", 0, "1").Text("Label4"))
+        Dim browser As Browser = Order("3", "carol", 0, "1")
+        Assert.Equal("Your balance is not enough for this order", browser.Text("Label4"))
         Assert.Equal("", site.Rows("select * from orders where p_id=5 or user_id=3"))
+        Assert.Equal(HttpStatusCode.OK, browser.Follow("Cancel today's orders").Status)
+        Assert.Equal("5", site.Rows("select balance from cridet where user_id=3"))
     End Sub
 
     <Fact>

@@ -65,6 +65,7 @@ Public Class Browser
     Private ReadOnly client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer()})
     Public Html As String
     Public Url As Uri
+    Public Status As HttpStatusCode
 
     Public Function Open(ByVal page As String) As Browser
         Return Take(client.GetAsync("http://127.0.0.1:8080/" & page).Result)
@@ -106,6 +107,7 @@ Public Class Browser
     Private Function Take(ByVal response As HttpResponseMessage) As Browser
         Html = response.Content.ReadAsStringAsync().Result
         Url = response.RequestMessage.RequestUri
+        Status = response.StatusCode
         Return Me
     End Function
 End Class
