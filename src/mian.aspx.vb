@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 ''' <summary>
-''' Login page, where the program starts. X.LOGIN checks user id, password and user key; the
+''' Login page, where the program starts. UserLogin.LOGIN checks user id, password and user key; the
 ''' session then holds the user, the user's name and branch, and admins go to admin.aspx.
 ''' </summary>
 Public Class mian
@@ -18,7 +18,7 @@ Public Class mian
 #End Region
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim user As New X
+        Dim user As New UserLogin
         user.ID = Val(TextBox1.Text)
         user.PASS = TextBox2.Text
         user.u_key = DropDownList1.SelectedValue

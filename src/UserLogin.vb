@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Public Class X
+Public Class UserLogin
     Dim CON As New SqlConnection(ConfigurationManager.ConnectionStrings("project").ConnectionString)
     Dim Da As New SqlDataAdapter
     Dim ds As New DataSet
