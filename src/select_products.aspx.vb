@@ -223,7 +223,7 @@ Partial Public Class select_products
                     For i = 0 To quan.Items.Count - 1
 
                         shortestpath(Session("b_id"), CInt(quan.Items(i).Text))
-                        B(1, i) = shorts
+                        B(1, i) = shortest
                     Next
 
                     While quan1 <> 0
@@ -441,7 +441,7 @@ Partial Public Class select_products
                     For i = 0 To quan.Items.Count - 1
 
                         shortestpath(Session("b_id"), CInt(quan.Items(i).Text))
-                        B(1, i) = shorts
+                        B(1, i) = shortest
                     Next
 
 
@@ -752,7 +752,7 @@ Partial Public Class select_products
                         For i = 0 To quan.Items.Count - 1
 
                             shortestpath(Session("b_id"), CInt(quan.Items(i).Text))
-                            B(1, i) = shorts
+                            B(1, i) = shortest
                         Next
                         While quan1 <> 0
 
@@ -965,7 +965,7 @@ Partial Public Class select_products
                         For i = 0 To quan.Items.Count - 1
 
                             shortestpath(Session("b_id"), CInt(quan.Items(i).Text))
-                            B(1, i) = shorts
+                            B(1, i) = shortest
                         Next
 
                         quan1 = Val(TextBox1.Text)
@@ -1265,7 +1265,7 @@ Partial Public Class select_products
                             For i = 0 To quan.Items.Count - 1
 
                                 shortestpath(Session("b_id"), CInt(quan.Items(i).Text))
-                                B(1, i) = shorts
+                                B(1, i) = shortest
                             Next
                             While quan1 <> 0
 
@@ -1477,7 +1477,7 @@ Partial Public Class select_products
                             For i = 0 To quan.Items.Count - 1
 
                                 shortestpath(Session("b_id"), CInt(quan.Items(i).Text))
-                                B(1, i) = shorts
+                                B(1, i) = shortest
                             Next
 
                             quan1 = Val(TextBox1.Text)

@@ -97,28 +97,28 @@ Partial Public Class select_products
 
     ''' <summary>
     ''' Shortest path over matrix a, where a(u, j) = 0 means no edge. Row 1 of dist holds distances,
-    ''' row 1 of temp holds predecessors, and row 1 of re marks settled nodes.
+    ''' row 1 of previous holds predecessors, and row 1 of settled marks settled nodes.
     ''' </summary>
     Private Sub shortestpath(ByVal src As Integer, ByVal dest As Integer)
         'initialize
         Label3.Text = ""
         Dim flag As Boolean = True
         Dim count As Integer = 0
-        Dim re(2, dp1.Items.Count) As Integer
+        Dim settled(2, dp1.Items.Count) As Integer
         For i As Integer = 0 To dp1.Items.Count - 1
-            re(1, i) = 0
-            re(0, i) = i
+            settled(1, i) = 0
+            settled(0, i) = i
         Next
-        Dim temp(2, dp1.Items.Count) As Integer
+        Dim previous(2, dp1.Items.Count) As Integer
         ReDim dist(2, dp1.Items.Count)
         For i As Integer = 0 To dp1.Items.Count - 1
             dist(0, i) = i
-            dist(1, i) = 32000
+            dist(1, i) = inf
         Next
         For i As Integer = 0 To dp1.Items.Count - 1
-            temp(0, i) = i
+            previous(0, i) = i
             ' 50 means no predecessor yet; the path walk treats it as unreachable.
-            temp(1, i) = 50
+            previous(1, i) = 50
         Next
         If (src = -1 Or dest = -1) Then
             MsgBox("something wrong!!!")
@@ -129,7 +129,7 @@ Partial Public Class select_products
         u = src
         count = 0
 
-        re(1, u) = 1
+        settled(1, u) = 1
         dist(1, u) = 0
         Do While (flag)
             For j As Integer = 0 To dp1.Items.Count - 1
@@ -137,52 +137,52 @@ Partial Public Class select_products
                 ' through u.
                 If ((a(u, j) <> 0) And (dist(1, j) > a(u, j) + count)) Then
                     dist(1, j) = a(u, j) + count
-                    temp(1, j) = u
+                    previous(1, j) = u
                 End If
             Next
             minin = inf
             For i As Integer = 0 To dp1.Items.Count - 1
-                If (dist(1, i) < minin And re(1, i) = 0) Then
+                If (dist(1, i) < minin And settled(1, i) = 0) Then
                     minin = dist(1, i)
                     u = i
                     count = dist(1, i)
                 End If
             Next
-            re(1, u) = 1
+            settled(1, u) = 1
             ' When no unsettled node is below inf, every reachable node is done.
             If minin = inf Then
                 flag = False
             End If
         Loop
-        iras = 0
+        path_length = 0
         Label1.Text = "The path is: "
         Dim nodeindex As Integer
         nodeindex = dest
         ' Walks predecessors back from dest. For the route 0 -> 2 -> 3 with dest 3, the text reads
         ' "3 <- 2 <- 0".
         While nodeindex <> src
-            If (temp(1, nodeindex) = 50) Then
+            If (previous(1, nodeindex) = 50) Then
                 Label1.Text = "NO PATH FROM " & a(0, src) & " TO " & a(0, dest) & "!"
                 Exit Sub
             End If
             Label1.Text = Label1.Text & dist(0, nodeindex)
-            dd(nodeindex)
+            add_to_path(nodeindex)
             Label1.Text = Label1.Text & " <- "
-            nodeindex = temp(1, nodeindex)
+            nodeindex = previous(1, nodeindex)
         End While
         Label1.Text = Label1.Text & dist(0, src)
-        dd(src)
+        add_to_path(src)
         Label2.Text = "The distance is: " & dist(1, dest)
-        shorts = dist(1, dest)
+        shortest = dist(1, dest)
         Label3.Text = Label1.Text
     End Sub
     Dim dist(,) As Integer
     Const inf As Integer = 32000
     Dim a(,) As Integer
     Dim i, j As Integer
-    Dim iras11(100) As Integer
-    Dim iras As Integer
-    Dim shorts As Integer
+    Dim path_nodes(100) As Integer
+    Dim path_length As Integer
+    Dim shortest As Integer
     Dim x As Integer
     Dim flag As Boolean
 
@@ -193,11 +193,11 @@ Partial Public Class select_products
     Dim da As New SqlDataAdapter("select product.p_id [product_id],product_name,price,quantity [available Quantity] from product  ", con)
 
     ''' <summary>
-    ''' iras11 holds indices 1 to 100, so a path with more than 100 nodes overflows it.
+    ''' path_nodes holds indices 1 to 100, so a path with more than 100 nodes overflows it.
     ''' </summary>
-    Private Sub dd(ByVal index As Integer)
-        iras = iras + 1
-        iras11(iras) = a(0, index)
+    Private Sub add_to_path(ByVal index As Integer)
+        path_length = path_length + 1
+        path_nodes(path_length) = a(0, index)
     End Sub
 
 End Class
