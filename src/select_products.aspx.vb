@@ -15,7 +15,7 @@ Partial Public Class select_products
             Dim cmd As SqlCommand = New SqlCommand("select count(*) from orders where var_p_id>0 and today ='yes' and user_id=@user_id")
             cmd.Parameters.Add(New SqlParameter("@user_id", Session("a")))
             cmd.Connection = con
-            Dim today_var_p_id As Integer
+            Dim count_today As Integer
             Dim count_pro As Integer
             Dim quan1 As Integer
             Dim quan2 As Integer
@@ -26,10 +26,10 @@ Partial Public Class select_products
             Dim countb As Integer
 
             con.Open()
-            today_var_p_id = CType(cmd.ExecuteScalar, Integer)
+            count_today = CType(cmd.ExecuteScalar, Integer)
             con.Close()
 
-            If today_var_p_id <> 0 Then
+            If count_today <> 0 Then
 
                 cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                 con.Open()
@@ -59,7 +59,7 @@ Partial Public Class select_products
             quan1 = CType(cmd.ExecuteScalar, Integer)
             con.Close()
 
-            If today_var_p_id <> 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) >= Val(TextBox1.Text) And quan1 >= Val(TextBox1.Text) Then
+            If count_today <> 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) >= Val(TextBox1.Text) And quan1 >= Val(TextBox1.Text) Then
 
 
                 cmd.CommandText = "select max(order_id) from orders where invoice=" & invoice & " and user_id=@user_id"
@@ -106,7 +106,7 @@ Partial Public Class select_products
 
             Else
 
-                If count_pro <> 0 And today_var_p_id <> 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 > 0 And quan1 < Val(TextBox1.Text) Then
+                If count_pro <> 0 And count_today <> 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 > 0 And quan1 < Val(TextBox1.Text) Then
 
                     cmd.CommandText = "select quan from branch_pro where b_id=" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                     con.Open()
@@ -363,7 +363,7 @@ Partial Public Class select_products
 
                 End If
 
-                If count_pro <> 0 And today_var_p_id <> 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 = 0 Then
+                If count_pro <> 0 And count_today <> 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 = 0 Then
 
                     cmd.CommandText = "select max(order_id) from orders where var_p_id=" & var_p_id & " and user_id=@user_id"
                     con.Open()
@@ -590,7 +590,7 @@ Partial Public Class select_products
 
                 End If
 
-                If count_pro <> 0 And today_var_p_id = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) >= Val(TextBox1.Text) And quan1 >= Val(TextBox1.Text) Then
+                If count_pro <> 0 And count_today = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) >= Val(TextBox1.Text) And quan1 >= Val(TextBox1.Text) Then
 
                     cmd.CommandText = "select max(invoice) from orders where  user_id=" & Session("a")
                     con.Open()
@@ -639,7 +639,7 @@ Partial Public Class select_products
 
                 Else
 
-                    If count_pro <> 0 And today_var_p_id = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 > 0 And quan1 < Val(TextBox1.Text) Then
+                    If count_pro <> 0 And count_today = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 > 0 And quan1 < Val(TextBox1.Text) Then
 
                         cmd.CommandText = "select quan from branch_pro where b_id=" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                         con.Open()
@@ -891,7 +891,7 @@ Partial Public Class select_products
 
                     End If
 
-                    If count_pro <> 0 And today_var_p_id = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 = 0 Then
+                    If count_pro <> 0 And count_today = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 = 0 Then
                         cmd.CommandText = "select max(invoice) from orders where user_id=" & Session("a")
                         con.Open()
                         invoice = CType(cmd.ExecuteScalar + 1, Integer)
@@ -1109,7 +1109,7 @@ Partial Public Class select_products
 
                     End If
 
-                    If count_pro = 0 And today_var_p_id = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) >= Val(TextBox1.Text) And quan1 >= Val(TextBox1.Text) Then
+                    If count_pro = 0 And count_today = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) >= Val(TextBox1.Text) And quan1 >= Val(TextBox1.Text) Then
 
 
                         invoice = 1
@@ -1155,7 +1155,7 @@ Partial Public Class select_products
 
                     Else
 
-                        If count_pro = 0 And today_var_p_id = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 > 0 And quan1 < Val(TextBox1.Text) Then
+                        If count_pro = 0 And count_today = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 > 0 And quan1 < Val(TextBox1.Text) Then
 
                             cmd.CommandText = "select quan from branch_pro where b_id=" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                             con.Open()
@@ -1407,7 +1407,7 @@ Partial Public Class select_products
                             End While
                         End If
 
-                        If count_pro = 0 And today_var_p_id = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 = 0 Then
+                        If count_pro = 0 And count_today = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 = 0 Then
 
 
                             invoice = 1
@@ -1423,7 +1423,7 @@ Partial Public Class select_products
 
                             adp4 = New SqlDataAdapter("select b_id from branch_pro where quan > 0 and b_id <>" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text), con)
 
-                            Dim b_id11 As Integer
+                            Dim minb_id As Integer
 
                             adp4.Fill(ds, "branch_pro")
 
@@ -1490,12 +1490,12 @@ Partial Public Class select_products
                                     If B(1, i) < min Then
                                         min = B(1, i)
 
-                                        b_id11 = B(0, i)
+                                        minb_id = B(0, i)
 
                                     End If
                                 Next
 
-                                cmd.CommandText = "select quan from branch_pro where b_id=" & b_id11 & " and p_id=" & DataGrid1.SelectedItem.Cells(1).Text
+                                cmd.CommandText = "select quan from branch_pro where b_id=" & minb_id & " and p_id=" & DataGrid1.SelectedItem.Cells(1).Text
                                 con.Open()
                                 quan2 = CType(cmd.ExecuteScalar, Integer)
                                 con.Close()
@@ -1521,12 +1521,12 @@ Partial Public Class select_products
                                         Label4.Visible = True
                                         Exit Sub
                                     End If
-                                    cmd.CommandText = "insert into track values(" & order & "," & b_id11 & "," & Session("b_id") & "," & Session("a") & "," & (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min & "," & quan1 & "," & var_p_id & "," & invoice & ")"
+                                    cmd.CommandText = "insert into track values(" & order & "," & minb_id & "," & Session("b_id") & "," & Session("a") & "," & (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min & "," & quan1 & "," & var_p_id & "," & invoice & ")"
                                     con.Open()
                                     cmd.ExecuteScalar()
                                     con.Close()
 
-                                    cmd.CommandText = "insert into orders values(" & order & "," & Val(DataGrid1.SelectedItem.Cells(1).Text) & "," & Session("a") & "," & (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min & "," & b_id11 & "," & var_p_id & "," & invoice & ",'yes')"
+                                    cmd.CommandText = "insert into orders values(" & order & "," & Val(DataGrid1.SelectedItem.Cells(1).Text) & "," & Session("a") & "," & (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min & "," & minb_id & "," & var_p_id & "," & invoice & ",'yes')"
                                     con.Open()
                                     cmd.ExecuteNonQuery()
                                     con.Close()
@@ -1543,7 +1543,7 @@ Partial Public Class select_products
 
                                     quan1 = 0
 
-                                    cmd.CommandText = "update branch_pro set quan=" & quan2 & " where p_id=" & DataGrid1.SelectedItem.Cells(1).Text & " and b_id=" & b_id11
+                                    cmd.CommandText = "update branch_pro set quan=" & quan2 & " where p_id=" & DataGrid1.SelectedItem.Cells(1).Text & " and b_id=" & minb_id
                                     con.Open()
                                     cmd.ExecuteNonQuery()
                                     con.Close()
@@ -1551,8 +1551,8 @@ Partial Public Class select_products
                                     con.Open()
                                     cmd.ExecuteNonQuery()
                                     con.Close()
-                                    shortestpath(Session("b_id"), b_id11)
-                                    cmd.CommandText = "insert into path values(" & var_p_id & "," & b_id11 & "," & order & "," & Val(DataGrid1.SelectedItem.Cells(1).Text) & "," & Session("a") & ",'" & Label3.Text & "') "
+                                    shortestpath(Session("b_id"), minb_id)
+                                    cmd.CommandText = "insert into path values(" & var_p_id & "," & minb_id & "," & order & "," & Val(DataGrid1.SelectedItem.Cells(1).Text) & "," & Session("a") & ",'" & Label3.Text & "') "
                                     con.Open()
                                     cmd.ExecuteNonQuery()
                                     con.Close()
@@ -1585,18 +1585,18 @@ Partial Public Class select_products
                                         Label4.Visible = True
                                         Exit Sub
                                     End If
-                                    cmd.CommandText = "insert into track values(" & order & "," & b_id11 & "," & Session("b_id") & "," & Session("a") & "," & (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min & "," & quan1 & "," & var_p_id & "," & invoice & ")"
+                                    cmd.CommandText = "insert into track values(" & order & "," & minb_id & "," & Session("b_id") & "," & Session("a") & "," & (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min & "," & quan1 & "," & var_p_id & "," & invoice & ")"
 
                                     con.Open()
                                     cmd.ExecuteScalar()
                                     con.Close()
 
-                                    cmd.CommandText = "insert into orders values(" & order & "," & Val(DataGrid1.SelectedItem.Cells(1).Text) & "," & Session("a") & "," & (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min & "," & b_id11 & "," & var_p_id & "," & invoice & ",'yes')"
+                                    cmd.CommandText = "insert into orders values(" & order & "," & Val(DataGrid1.SelectedItem.Cells(1).Text) & "," & Session("a") & "," & (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min & "," & minb_id & "," & var_p_id & "," & invoice & ",'yes')"
                                     con.Open()
                                     cmd.ExecuteNonQuery()
                                     con.Close()
 
-                                    cmd.CommandText = "update branch_pro set quan=0 where p_id=" & DataGrid1.SelectedItem.Cells(1).Text & " and b_id=" & b_id11
+                                    cmd.CommandText = "update branch_pro set quan=0 where p_id=" & DataGrid1.SelectedItem.Cells(1).Text & " and b_id=" & minb_id
                                     con.Open()
                                     cmd.ExecuteNonQuery()
                                     con.Close()
@@ -1604,8 +1604,8 @@ Partial Public Class select_products
                                     con.Open()
                                     cmd.ExecuteNonQuery()
                                     con.Close()
-                                    shortestpath(Session("b_id"), b_id11)
-                                    cmd.CommandText = "insert into path values(" & var_p_id & "," & b_id11 & "," & order & "," & Val(DataGrid1.SelectedItem.Cells(1).Text) & "," & Session("a") & ",'" & Label3.Text & "') "
+                                    shortestpath(Session("b_id"), minb_id)
+                                    cmd.CommandText = "insert into path values(" & var_p_id & "," & minb_id & "," & order & "," & Val(DataGrid1.SelectedItem.Cells(1).Text) & "," & Session("a") & ",'" & Label3.Text & "') "
                                     con.Open()
                                     cmd.ExecuteNonQuery()
                                     con.Close()
@@ -1614,7 +1614,7 @@ Partial Public Class select_products
                                 End If
 
                                 For i = 0 To quan.Items.Count - 1
-                                    If B(0, i) = b_id11 Then
+                                    If B(0, i) = minb_id Then
                                         B(1, i) = inf
                                     End If
                                 Next

@@ -71,14 +71,14 @@ Partial Public Class select_products
         ' This visits every var_p_id from the lowest to the highest of today's orders for this
         ' user, and passes over one that has no order of today's, such as one of an earlier invoice.
         For i = first_ord To end_order
-            Dim ord_id As Integer
+            Dim p_id As Integer
             subcmd.CommandText = "select p_id from orders where var_p_id=" & i & "and today='yes' and user_id=@user_id"
             con.Open()
-            ord_id = subcmd.ExecuteScalar()
+            p_id = subcmd.ExecuteScalar()
             con.Close()
-            If ord_id = 0 Then Continue For
+            If p_id = 0 Then Continue For
             Dim price As Integer
-            subcmd.CommandText = "select price from product where p_id=" & ord_id
+            subcmd.CommandText = "select price from product where p_id=" & p_id
             con.Open()
             price = subcmd.ExecuteScalar()
             con.Close()
@@ -98,7 +98,7 @@ Partial Public Class select_products
             If min_dis_id = Session("b_id") Then
                 ' The quantity added is the order total divided by the unit price. For example, a
                 ' total of 50 at a price of 10 adds 5.
-                subcmd.CommandText = "update branch_pro set quan=quan+" & (total \ price) & "where b_id=@b_id and p_id=" & ord_id
+                subcmd.CommandText = "update branch_pro set quan=quan+" & (total \ price) & "where b_id=@b_id and p_id=" & p_id
                 con.Open()
                 subcmd.ExecuteNonQuery()
                 con.Close()
@@ -111,13 +111,13 @@ Partial Public Class select_products
                 total -= subcmd.ExecuteScalar()
                 con.Close()
                 ' Whole units only: a remainder of the division is dropped.
-                subcmd.CommandText = "update branch_pro set quan=quan+" & (total \ price) & "where b_id=" & min_dis_id & " and p_id=" & ord_id
+                subcmd.CommandText = "update branch_pro set quan=quan+" & (total \ price) & "where b_id=" & min_dis_id & " and p_id=" & p_id
                 con.Open()
                 subcmd.ExecuteNonQuery()
                 con.Close()
             End If
             ' The product's available quantity gets back what its branch got back.
-            subcmd.CommandText = "update product set quantity=quantity+" & (total \ price) & " where p_id=" & ord_id
+            subcmd.CommandText = "update product set quantity=quantity+" & (total \ price) & " where p_id=" & p_id
             con.Open()
             subcmd.ExecuteNonQuery()
             con.Close()
