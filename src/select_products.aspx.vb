@@ -26,20 +26,20 @@ Partial Public Class select_products
             Dim countb As Integer
 
             con.Open()
-            count_today = CType(cmd.ExecuteScalar, Integer)
+            count_today = cmd.ExecuteScalar
             con.Close()
 
             If count_today <> 0 Then
 
                 cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                 con.Open()
-                var_p_id = CType(cmd.ExecuteScalar, Integer)
+                var_p_id = cmd.ExecuteScalar
                 con.Close()
             End If
 
             cmd.CommandText = "select count(*) from orders where user_id=" & Session("a")
             con.Open()
-            count_pro = CType(cmd.ExecuteScalar, Integer)
+            count_pro = cmd.ExecuteScalar
             con.Close()
 
             If count_pro = 0 Then
@@ -50,13 +50,13 @@ Partial Public Class select_products
             Else
                 cmd.CommandText = "select max(invoice) from orders where user_id=" & Session("a")
                 con.Open()
-                invoice = CType(cmd.ExecuteScalar, Integer)
+                invoice = cmd.ExecuteScalar
                 con.Close()
             End If
 
             cmd.CommandText = "select quan from branch_pro where b_id=" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
             con.Open()
-            quan1 = CType(cmd.ExecuteScalar, Integer)
+            quan1 = cmd.ExecuteScalar
             con.Close()
 
             If count_today <> 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) >= Val(TextBox1.Text) And quan1 >= Val(TextBox1.Text) Then
@@ -64,21 +64,21 @@ Partial Public Class select_products
 
                 cmd.CommandText = "select max(order_id) from orders where invoice=" & invoice & " and user_id=@user_id"
                 con.Open()
-                order = CType(cmd.ExecuteScalar + 1, Integer)
+                order = cmd.ExecuteScalar + 1
                 con.Close()
 
                 cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a") & "and invoice=" & invoice
                 con.Open()
-                var_p_id = CType(cmd.ExecuteScalar + 1, Integer)
+                var_p_id = cmd.ExecuteScalar + 1
                 con.Close()
 
                 con.Open()
 
                 cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                balance = CType(cmd.ExecuteScalar, Integer)
+                balance = cmd.ExecuteScalar
 
                 cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                cont_cridet = cmd.ExecuteScalar
 
                 con.Close()
                 If cont_cridet + (Val(TextBox1.Text) * Val(DataGrid1.SelectedItem.Cells(3).Text)) > balance Then
@@ -110,23 +110,23 @@ Partial Public Class select_products
 
                     cmd.CommandText = "select quan from branch_pro where b_id=" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                     con.Open()
-                    quan1 = CType(cmd.ExecuteScalar, Integer)
+                    quan1 = cmd.ExecuteScalar
                     con.Close()
 
                     cmd.CommandText = "select max(order_id) from orders where var_p_id=" & var_p_id & " and user_id=@user_id"
                     con.Open()
-                    order = CType(cmd.ExecuteScalar + 1, Integer)
+                    order = cmd.ExecuteScalar + 1
                     con.Close()
                     cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a") & "and invoice=" & invoice
                     con.Open()
-                    var_p_id = CType(cmd.ExecuteScalar + 1, Integer)
+                    var_p_id = cmd.ExecuteScalar + 1
                     con.Close()
 
                     con.Open()
                     cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                    balance = CType(cmd.ExecuteScalar, Integer)
+                    balance = cmd.ExecuteScalar
                     cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                    cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                    cont_cridet = cmd.ExecuteScalar
                     con.Close()
 
                     If cont_cridet + (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) > balance Then
@@ -142,7 +142,7 @@ Partial Public Class select_products
 
                     cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                     con.Open()
-                    quan3 = CType(cmd.ExecuteScalar, Integer)
+                    quan3 = cmd.ExecuteScalar
 
                     con.Close()
 
@@ -163,7 +163,7 @@ Partial Public Class select_products
                     Dim adp1 As SqlDataAdapter
                     cmd.CommandText = "select count(*) from branch_pro where quan > 0 and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                     con.Open()
-                    countb = CType(cmd.ExecuteScalar, Integer)
+                    countb = cmd.ExecuteScalar
                     con.Close()
 
                     adp1 = New SqlDataAdapter("select b_id from branch_pro where quan > 0 and b_id <>" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text), con)
@@ -238,7 +238,7 @@ Partial Public Class select_products
 
                         cmd.CommandText = "select quan from branch_pro where b_id=" & b_id & " and p_id=" & DataGrid1.SelectedItem.Cells(1).Text
                         con.Open()
-                        quan2 = CType(cmd.ExecuteScalar, Integer)
+                        quan2 = cmd.ExecuteScalar
                         con.Close()
 
                         ''========== if min quan enough
@@ -246,15 +246,15 @@ Partial Public Class select_products
                         If quan2 >= quan1 Then
                             cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                             con.Open()
-                            var_p_id = CType(cmd.ExecuteScalar, Integer)
+                            var_p_id = cmd.ExecuteScalar
                             con.Close()
                             var_p_id += 1
 
                             con.Open()
                             cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                            balance = CType(cmd.ExecuteScalar, Integer)
+                            balance = cmd.ExecuteScalar
                             cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                            cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                            cont_cridet = cmd.ExecuteScalar
                             con.Close()
 
                             If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
@@ -272,7 +272,7 @@ Partial Public Class select_products
                             con.Close()
                             cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                             con.Open()
-                            quan3 = CType(cmd.ExecuteScalar, Integer)
+                            quan3 = cmd.ExecuteScalar
 
                             con.Close()
 
@@ -301,7 +301,7 @@ Partial Public Class select_products
 
                             cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                             con.Open()
-                            quan3 = CType(cmd.ExecuteScalar, Integer)
+                            quan3 = cmd.ExecuteScalar
                             con.Close()
 
 
@@ -310,15 +310,15 @@ Partial Public Class select_products
 
                             cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                             con.Open()
-                            var_p_id = CType(cmd.ExecuteScalar + 1, Integer)
+                            var_p_id = cmd.ExecuteScalar + 1
                             con.Close()
 
 
                             con.Open()
                             cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                            balance = CType(cmd.ExecuteScalar, Integer)
+                            balance = cmd.ExecuteScalar
                             cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                            cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                            cont_cridet = cmd.ExecuteScalar
                             con.Close()
 
                             If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
@@ -367,17 +367,17 @@ Partial Public Class select_products
 
                     cmd.CommandText = "select max(order_id) from orders where var_p_id=" & var_p_id & " and user_id=@user_id"
                     con.Open()
-                    order = CType(cmd.ExecuteScalar + 1, Integer)
+                    order = cmd.ExecuteScalar + 1
                     con.Close()
                     cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a") & "and invoice=" & invoice
                     con.Open()
-                    var_p_id = CType(cmd.ExecuteScalar + 1, Integer)
+                    var_p_id = cmd.ExecuteScalar + 1
                     con.Close()
 
 
                     cmd.CommandText = "select count(*) from branch_pro where quan > 0 and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                     con.Open()
-                    countb = CType(cmd.ExecuteScalar, Integer)
+                    countb = cmd.ExecuteScalar
                     con.Close()
 
                     Dim adp1 As SqlDataAdapter
@@ -464,7 +464,7 @@ Partial Public Class select_products
 
                         cmd.CommandText = "select quan from branch_pro where b_id=" & b_id & " and p_id=" & DataGrid1.SelectedItem.Cells(1).Text
                         con.Open()
-                        quan2 = CType(cmd.ExecuteScalar, Integer)
+                        quan2 = cmd.ExecuteScalar
                         con.Close()
 
                         ''========== if min quan enough
@@ -472,14 +472,14 @@ Partial Public Class select_products
                         If quan2 >= quan1 Then
                             cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                             con.Open()
-                            var_p_id = CType(cmd.ExecuteScalar, Integer)
+                            var_p_id = cmd.ExecuteScalar
                             con.Close()
                             var_p_id += 1
                             con.Open()
                             cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                            balance = CType(cmd.ExecuteScalar, Integer)
+                            balance = cmd.ExecuteScalar
                             cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                            cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                            cont_cridet = cmd.ExecuteScalar
                             con.Close()
 
 
@@ -498,7 +498,7 @@ Partial Public Class select_products
                             con.Close()
                             cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                             con.Open()
-                            quan3 = CType(cmd.ExecuteScalar, Integer)
+                            quan3 = cmd.ExecuteScalar
                             con.Close()
 
 
@@ -529,15 +529,15 @@ Partial Public Class select_products
 
                             cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                             con.Open()
-                            var_p_id = CType(cmd.ExecuteScalar + 1, Integer)
+                            var_p_id = cmd.ExecuteScalar + 1
                             con.Close()
 
 
                             con.Open()
                             cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                            balance = CType(cmd.ExecuteScalar, Integer)
+                            balance = cmd.ExecuteScalar
                             cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                            cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                            cont_cridet = cmd.ExecuteScalar
                             con.Close()
 
                             If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
@@ -564,7 +564,7 @@ Partial Public Class select_products
 
                             cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                             con.Open()
-                            quan3 = CType(cmd.ExecuteScalar, Integer)
+                            quan3 = cmd.ExecuteScalar
                             con.Close()
 
                             quan3 = quan3 - quan2
@@ -594,17 +594,17 @@ Partial Public Class select_products
 
                     cmd.CommandText = "select max(invoice) from orders where  user_id=" & Session("a")
                     con.Open()
-                    invoice = CType(cmd.ExecuteScalar + 1, Integer)
+                    invoice = cmd.ExecuteScalar + 1
                     con.Close()
                     order = 1
                     var_p_id = 1
 
                     con.Open()
                     cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                    balance = CType(cmd.ExecuteScalar, Integer)
+                    balance = cmd.ExecuteScalar
 
                     cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                    cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                    cont_cridet = cmd.ExecuteScalar
                     con.Close()
 
                     If cont_cridet + (Val(DataGrid1.SelectedItem.Cells(3).Text) * Val(TextBox1.Text)) > balance Then
@@ -626,7 +626,7 @@ Partial Public Class select_products
 
                     cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                     con.Open()
-                    quan3 = CType(cmd.ExecuteScalar, Integer)
+                    quan3 = cmd.ExecuteScalar
                     con.Close()
 
 
@@ -643,22 +643,22 @@ Partial Public Class select_products
 
                         cmd.CommandText = "select quan from branch_pro where b_id=" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                         con.Open()
-                        quan1 = CType(cmd.ExecuteScalar, Integer)
+                        quan1 = cmd.ExecuteScalar
                         con.Close()
 
                         cmd.CommandText = "select max(invoice) from orders where user_id=" & Session("a")
                         con.Open()
-                        invoice = CType(cmd.ExecuteScalar + 1, Integer)
+                        invoice = cmd.ExecuteScalar + 1
                         con.Close()
                         order = 1
                         var_p_id = 1
 
                         con.Open()
                         cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                        balance = CType(cmd.ExecuteScalar, Integer)
+                        balance = cmd.ExecuteScalar
 
                         cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                        cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                        cont_cridet = cmd.ExecuteScalar
                         con.Close()
 
                         If cont_cridet + (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) > balance Then
@@ -672,7 +672,7 @@ Partial Public Class select_products
 
                         cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                         con.Open()
-                        quan3 = CType(cmd.ExecuteScalar, Integer)
+                        quan3 = cmd.ExecuteScalar
                         con.Close()
 
                         quan3 = quan3 - quan1
@@ -692,7 +692,7 @@ Partial Public Class select_products
                         Dim adp5 As SqlDataAdapter
                         cmd.CommandText = "select count(*) from branch_pro where quan > 0 and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                         con.Open()
-                        countb = CType(cmd.ExecuteScalar, Integer)
+                        countb = cmd.ExecuteScalar
                         con.Close()
 
                         adp5 = New SqlDataAdapter("select b_id from branch_pro where quan > 0 and b_id <>" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text), con)
@@ -768,7 +768,7 @@ Partial Public Class select_products
 
                             cmd.CommandText = "select quan from branch_pro where b_id=" & minb_id & " and p_id=" & DataGrid1.SelectedItem.Cells(1).Text
                             con.Open()
-                            quan2 = CType(cmd.ExecuteScalar, Integer)
+                            quan2 = cmd.ExecuteScalar
                             con.Close()
 
                             ''========== if min quan enough
@@ -776,15 +776,15 @@ Partial Public Class select_products
                             If quan2 >= quan1 Then
                                 cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                                 con.Open()
-                                var_p_id = CType(cmd.ExecuteScalar, Integer)
+                                var_p_id = cmd.ExecuteScalar
                                 con.Close()
                                 var_p_id += 1
 
                                 con.Open()
                                 cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                                balance = CType(cmd.ExecuteScalar, Integer)
+                                balance = cmd.ExecuteScalar
                                 cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                                cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                                cont_cridet = cmd.ExecuteScalar
                                 con.Close()
 
                                 If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
@@ -802,7 +802,7 @@ Partial Public Class select_products
                                 con.Close()
                                 cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                                 con.Open()
-                                quan3 = CType(cmd.ExecuteScalar, Integer)
+                                quan3 = cmd.ExecuteScalar
 
                                 con.Close()
 
@@ -831,7 +831,7 @@ Partial Public Class select_products
 
                                 cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                                 con.Open()
-                                quan3 = CType(cmd.ExecuteScalar, Integer)
+                                quan3 = cmd.ExecuteScalar
                                 con.Close()
 
 
@@ -840,15 +840,15 @@ Partial Public Class select_products
 
                                 cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                                 con.Open()
-                                var_p_id = CType(cmd.ExecuteScalar + 1, Integer)
+                                var_p_id = cmd.ExecuteScalar + 1
                                 con.Close()
 
 
                                 con.Open()
                                 cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                                balance = CType(cmd.ExecuteScalar, Integer)
+                                balance = cmd.ExecuteScalar
                                 cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                                cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                                cont_cridet = cmd.ExecuteScalar
                                 con.Close()
 
                                 If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
@@ -894,7 +894,7 @@ Partial Public Class select_products
                     If count_pro <> 0 And count_today = 0 And Val(DataGrid1.SelectedItem.Cells(4).Text) > Val(TextBox1.Text) And quan1 = 0 Then
                         cmd.CommandText = "select max(invoice) from orders where user_id=" & Session("a")
                         con.Open()
-                        invoice = CType(cmd.ExecuteScalar + 1, Integer)
+                        invoice = cmd.ExecuteScalar + 1
                         con.Close()
 
                         order = 1
@@ -902,7 +902,7 @@ Partial Public Class select_products
 
                         cmd.CommandText = "select count(*) from branch_pro where quan > 0 and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                         con.Open()
-                        countb = CType(cmd.ExecuteScalar, Integer)
+                        countb = cmd.ExecuteScalar
                         con.Close()
 
                         Dim adp7 As SqlDataAdapter
@@ -984,7 +984,7 @@ Partial Public Class select_products
 
                             cmd.CommandText = "select quan from branch_pro where b_id=" & minb_id & " and p_id=" & DataGrid1.SelectedItem.Cells(1).Text
                             con.Open()
-                            quan2 = CType(cmd.ExecuteScalar, Integer)
+                            quan2 = cmd.ExecuteScalar
                             con.Close()
 
                             ''========== if min quan enough
@@ -992,21 +992,21 @@ Partial Public Class select_products
                             If quan2 >= quan1 Then
                                 cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                                 con.Open()
-                                quan3 = CType(cmd.ExecuteScalar, Integer)
+                                quan3 = cmd.ExecuteScalar
 
                                 con.Close()
 
                                 cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                                 con.Open()
-                                var_p_id = CType(cmd.ExecuteScalar, Integer)
+                                var_p_id = cmd.ExecuteScalar
                                 con.Close()
                                 var_p_id += 1
 
                                 con.Open()
                                 cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                                balance = CType(cmd.ExecuteScalar, Integer)
+                                balance = cmd.ExecuteScalar
                                 cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                                cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                                cont_cridet = cmd.ExecuteScalar
                                 con.Close()
                                 If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
                                     Label4.Visible = True
@@ -1049,7 +1049,7 @@ Partial Public Class select_products
 
                                 cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                                 con.Open()
-                                quan3 = CType(cmd.ExecuteScalar, Integer)
+                                quan3 = cmd.ExecuteScalar
                                 con.Close()
 
                                 quan3 = quan3 - quan2
@@ -1057,14 +1057,14 @@ Partial Public Class select_products
 
                                 cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                                 con.Open()
-                                var_p_id = CType(cmd.ExecuteScalar + 1, Integer)
+                                var_p_id = cmd.ExecuteScalar + 1
                                 con.Close()
 
                                 con.Open()
                                 cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                                balance = CType(cmd.ExecuteScalar, Integer)
+                                balance = cmd.ExecuteScalar
                                 cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                                cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                                cont_cridet = cmd.ExecuteScalar
                                 con.Close()
                                 If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
                                     Label4.Visible = True
@@ -1118,10 +1118,10 @@ Partial Public Class select_products
 
                         con.Open()
                         cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                        balance = CType(cmd.ExecuteScalar, Integer)
+                        balance = cmd.ExecuteScalar
 
                         cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                        cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                        cont_cridet = cmd.ExecuteScalar
                         con.Close()
 
                         If cont_cridet + (Val(DataGrid1.SelectedItem.Cells(3).Text) * Val(TextBox1.Text)) > balance Then
@@ -1142,7 +1142,7 @@ Partial Public Class select_products
 
                         cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                         con.Open()
-                        quan3 = CType(cmd.ExecuteScalar, Integer)
+                        quan3 = cmd.ExecuteScalar
                         con.Close()
 
                         quan3 = quan3 - Val(TextBox1.Text)
@@ -1159,7 +1159,7 @@ Partial Public Class select_products
 
                             cmd.CommandText = "select quan from branch_pro where b_id=" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                             con.Open()
-                            quan1 = CType(cmd.ExecuteScalar, Integer)
+                            quan1 = cmd.ExecuteScalar
                             con.Close()
 
                             invoice = 1
@@ -1168,10 +1168,10 @@ Partial Public Class select_products
 
                             con.Open()
                             cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                            balance = CType(cmd.ExecuteScalar, Integer)
+                            balance = cmd.ExecuteScalar
 
                             cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                            cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                            cont_cridet = cmd.ExecuteScalar
                             con.Close()
 
                             If cont_cridet + (Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) > balance Then
@@ -1185,7 +1185,7 @@ Partial Public Class select_products
 
                             cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                             con.Open()
-                            quan3 = CType(cmd.ExecuteScalar, Integer)
+                            quan3 = cmd.ExecuteScalar
                             con.Close()
 
                             quan3 = quan3 - quan1
@@ -1205,7 +1205,7 @@ Partial Public Class select_products
                             Dim adp2 As SqlDataAdapter
                             cmd.CommandText = "select count(*) from branch_pro where quan > 0 and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                             con.Open()
-                            countb = CType(cmd.ExecuteScalar, Integer)
+                            countb = cmd.ExecuteScalar
                             con.Close()
 
                             adp2 = New SqlDataAdapter("select b_id from branch_pro where quan > 0 and b_id <>" & Session("b_id") & " and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text), con)
@@ -1283,7 +1283,7 @@ Partial Public Class select_products
 
                                 cmd.CommandText = "select quan from branch_pro where b_id=" & minb_id & " and p_id=" & DataGrid1.SelectedItem.Cells(1).Text
                                 con.Open()
-                                quan2 = CType(cmd.ExecuteScalar, Integer)
+                                quan2 = cmd.ExecuteScalar
                                 con.Close()
 
                                 ''========== if min quan enough
@@ -1293,15 +1293,15 @@ Partial Public Class select_products
                                     If flag = False Then
                                         cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                                         con.Open()
-                                        var_p_id = CType(cmd.ExecuteScalar, Integer)
+                                        var_p_id = cmd.ExecuteScalar
                                         con.Close()
                                         var_p_id += 1
                                     End If
                                     con.Open()
                                     cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                                    balance = CType(cmd.ExecuteScalar, Integer)
+                                    balance = cmd.ExecuteScalar
                                     cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                                    cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                                    cont_cridet = cmd.ExecuteScalar
                                     con.Close()
 
                                     If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
@@ -1319,7 +1319,7 @@ Partial Public Class select_products
                                     con.Close()
                                     cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                                     con.Open()
-                                    quan3 = CType(cmd.ExecuteScalar, Integer)
+                                    quan3 = cmd.ExecuteScalar
 
                                     con.Close()
 
@@ -1348,7 +1348,7 @@ Partial Public Class select_products
 
                                     cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                                     con.Open()
-                                    quan3 = CType(cmd.ExecuteScalar, Integer)
+                                    quan3 = cmd.ExecuteScalar
                                     con.Close()
 
 
@@ -1358,14 +1358,14 @@ Partial Public Class select_products
                                     If flag = False Then
                                         cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                                         con.Open()
-                                        var_p_id = CType(cmd.ExecuteScalar + 1, Integer)
+                                        var_p_id = cmd.ExecuteScalar + 1
                                         con.Close()
                                     End If
                                     con.Open()
                                     cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                                    balance = CType(cmd.ExecuteScalar, Integer)
+                                    balance = cmd.ExecuteScalar
                                     cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                                    cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                                    cont_cridet = cmd.ExecuteScalar
                                     con.Close()
 
                                     If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
@@ -1416,7 +1416,7 @@ Partial Public Class select_products
 
                             cmd.CommandText = "select count(*) from branch_pro where quan > 0 and p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                             con.Open()
-                            countb = CType(cmd.ExecuteScalar, Integer)
+                            countb = cmd.ExecuteScalar
                             con.Close()
 
                             Dim adp4 As SqlDataAdapter
@@ -1497,7 +1497,7 @@ Partial Public Class select_products
 
                                 cmd.CommandText = "select quan from branch_pro where b_id=" & minb_id & " and p_id=" & DataGrid1.SelectedItem.Cells(1).Text
                                 con.Open()
-                                quan2 = CType(cmd.ExecuteScalar, Integer)
+                                quan2 = cmd.ExecuteScalar
                                 con.Close()
 
                                 ''========== if min quan enough
@@ -1507,14 +1507,14 @@ Partial Public Class select_products
                                     If flag = False Then
                                         cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                                         con.Open()
-                                        var_p_id = CType(cmd.ExecuteScalar + 1, Integer)
+                                        var_p_id = cmd.ExecuteScalar + 1
                                         con.Close()
                                     End If
                                     con.Open()
                                     cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                                    balance = CType(cmd.ExecuteScalar, Integer)
+                                    balance = cmd.ExecuteScalar
                                     cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                                    cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                                    cont_cridet = cmd.ExecuteScalar
                                     con.Close()
 
                                     If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan1) + min) > balance Then
@@ -1532,7 +1532,7 @@ Partial Public Class select_products
                                     con.Close()
                                     cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                                     con.Open()
-                                    quan3 = CType(cmd.ExecuteScalar, Integer)
+                                    quan3 = cmd.ExecuteScalar
 
                                     con.Close()
 
@@ -1561,7 +1561,7 @@ Partial Public Class select_products
 
                                     cmd.CommandText = "select quantity from product where p_id=" & Val(DataGrid1.SelectedItem.Cells(1).Text)
                                     con.Open()
-                                    quan3 = CType(cmd.ExecuteScalar, Integer)
+                                    quan3 = cmd.ExecuteScalar
                                     con.Close()
 
 
@@ -1571,14 +1571,14 @@ Partial Public Class select_products
                                     If flag = False Then
                                         cmd.CommandText = "select max(var_p_id) from orders where user_id=" & Session("a")
                                         con.Open()
-                                        var_p_id = CType(cmd.ExecuteScalar + 1, Integer)
+                                        var_p_id = cmd.ExecuteScalar + 1
                                         con.Close()
                                     End If
                                     con.Open()
                                     cmd.CommandText = "select balance from cridet where user_id=" & Session("a")
-                                    balance = CType(cmd.ExecuteScalar, Integer)
+                                    balance = cmd.ExecuteScalar
                                     cmd.CommandText = "select count(*) from cridet where user_id=" & Session("a")
-                                    cont_cridet = CType(cmd.ExecuteScalar, Integer)
+                                    cont_cridet = cmd.ExecuteScalar
                                     con.Close()
 
                                     If cont_cridet + ((Val(DataGrid1.SelectedItem.Cells(3).Text) * quan2) + min) > balance Then
