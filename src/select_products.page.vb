@@ -6,7 +6,6 @@ Partial Public Class select_products
     Dim con As New SqlConnection(ConfigurationManager.ConnectionStrings("project").ConnectionString)
     Dim ds As New DataSet
     Dim b_id As Integer
-    Dim variable As Integer
 
     Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
         ' The page is never served from a browser or proxy cache, so every view reruns the session
@@ -183,7 +182,6 @@ Partial Public Class select_products
     Dim path_nodes(100) As Integer
     Dim path_length As Integer
     Dim shortest As Integer
-    Dim x As Integer
     Dim flag As Boolean
 
     Dim a1() As Integer
